@@ -16,7 +16,7 @@ Public Class frmManager
     Dim clientdomain As String
     Dim bolConnected As Boolean = False
     Dim boliManCloud As Boolean = False
-    Private Sub txtInterval_TextChanged(sender As Object, e As EventArgs)
+    Private Sub txtInterval_TextChanged(sender As Object, e As EventArgs) Handles txtInterval.TextChanged
         If txtInterval.Text <> "" Then
             If Not IsNumeric(txtInterval.Text) Then
                 txtInterval.Clear()
@@ -685,7 +685,7 @@ Public Class frmManager
             Dim myHttpWebResponse As Net.HttpWebResponse = myHttpWebRequest.GetResponse()
             Dim sr As New IO.StreamReader(myHttpWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
             jsonstring = sr.ReadToEnd
-            Return New Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(jsonstring)
+            Return New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(jsonstring)
         Catch ex As Exception
         End Try
         Return Nothing
@@ -693,7 +693,7 @@ Public Class frmManager
 
     Public Sub IMLogout()
         Try
-
+            x_auth_token = ""
         Catch ex As Exception
 
         End Try

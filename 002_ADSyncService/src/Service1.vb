@@ -315,13 +315,13 @@ Public Class Service1
         Try
             If Not bolProcessing Then
                 ' get interval
-                interval = Registry.GetValue(REGLOC & "\" & APPREG, "INTERVALINSECONDS", CType("60", String))
+                interval = Registry.GetValue(REGLOC & "\" & APPREG, "IntervalInSeconds", CType("60", String))
                 If IsNumeric(interval) = True Then
                     intInterval = CLng(CDbl(interval) * 1000)
                 Else
                     intInterval = 60000
                     interval = "60"
-                    Registry.SetValue(REGLOC & "\" & APPREG, "INTERVALINSECONDS", interval)
+                    Registry.SetValue(REGLOC & "\" & APPREG, "IntervalInSeconds", interval)
                 End If
                 WriteLog(True, "==========================================================================", False)
                 WriteLog(True, "Timer Fired, intervals of " & interval & " seconds", False)
@@ -453,7 +453,7 @@ Public Class Service1
 
     End Sub
 
-    Private Sub CheckForDisabledADUsers(ByVal ldappath As String, ByVal imandb As String)
+    Private Sub CheckForDisabledADUsers(ByVal ldappath As String, ByVal imandb As String, ByVal strID As String)
         Dim endpoint As String
         Dim jsonlist As Object
         Dim jsonuser As Object
@@ -509,7 +509,7 @@ Public Class Service1
                                     userObj.Add("id", jsonuser("id"))
                                     userObj.Add("allow_logon", False)
                                     'if we are clearing email addresses for disabled users, then do it here
-                                    If Registry.GetValue(REGLOC & "\" & APPREG, "ClearEmailAddressForDisabledUsers", "N").ToString.ToUpper = "Y" Then
+                                    If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ClearEmailAddressForDisabledUsers", "N").ToString.ToUpper = "Y" Then
                                         userObj.Add("email", "")
                                     End If
                                     endpoint = "/libraries/" + jsonuser("database") + "/users/" + jsonuser("id")
@@ -653,7 +653,7 @@ Public Class Service1
             Dim response As HttpWebResponse = request.GetResponse
             Dim sr = New StreamReader(response.GetResponseStream(), Encoding.UTF8)
             jsonstring = sr.ReadToEnd
-            Return New JavaScriptSerializer().Deserialize(Of Object)(jsonstring)
+            Return New JavaScriptSerializer().DeserializeObject(jsonstring)
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             Dim output As String = st.ToString()
@@ -1233,7 +1233,7 @@ Public Class Service1
             strEmail = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Email", CType("", String)), String)
             strExtension = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Extension", CType("", String)), String)
             strFax = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Fax", CType("", String)), String)
-            strFullname = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Fullname", CType("", String)), String)
+            strFullname = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "FullName", CType("", String)), String)
             strLocation = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Location", CType("", String)), String)
             strName = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Name", CType("", String)), String)
             strPhone = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Phone", CType("", String)), String)
@@ -1611,7 +1611,7 @@ Public Class Service1
             WriteLog(True, "(" & string1 & ") User Count:Users failed to add " & countUsersNotAdded.ToString, False)
 
             If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "CheckForDisabledADUsers", CType("Y", String)) = "Y" Then
-                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", CType("", String)), string1)
+                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", CType("", String)), string1, strID)
             End If
 
         Next

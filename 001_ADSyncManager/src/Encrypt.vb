@@ -1,0 +1,28 @@
+Imports System.Security.Cryptography
+
+' Encrypts and decrypts text (the licence file) under a password: TripleDES with a key and IV
+' taken from the SHA1 hash of the password, the result in base64. Shared by the manager and the service.
+Public NotInheritable Class Encrypt
+    Private TripleDes As New TripleDESCryptoServiceProvider
+
+    Public Sub New(ByVal key As String)
+        TripleDes.Key = TruncateHash(key, TripleDes.KeySize \ 8)
+        TripleDes.IV = TruncateHash("", TripleDes.BlockSize \ 8)
+    End Sub
+
+    Private Function TruncateHash(ByVal key As String, ByVal length As Integer) As Byte()
+        Dim hash As Byte() = New SHA1CryptoServiceProvider().ComputeHash(System.Text.Encoding.Unicode.GetBytes(key))
+        ReDim Preserve hash(length - 1)
+        Return hash
+    End Function
+
+    Public Function EncryptData(ByVal plaintext As String) As String
+        Dim plaintextBytes As Byte() = System.Text.Encoding.Unicode.GetBytes(plaintext)
+        Return Convert.ToBase64String(TripleDes.CreateEncryptor().TransformFinalBlock(plaintextBytes, 0, plaintextBytes.Length))
+    End Function
+
+    Public Function DecryptData(ByVal encryptedtext As String) As String
+        Dim encryptedBytes As Byte() = Convert.FromBase64String(encryptedtext)
+        Return System.Text.Encoding.Unicode.GetString(TripleDes.CreateDecryptor().TransformFinalBlock(encryptedBytes, 0, encryptedBytes.Length))
+    End Function
+End Class
