@@ -61,6 +61,7 @@ Public Class LookupTests
                         Press(form.btnLookupUsers)
                         Press(form.btnLookupGroups)
                         Assert.Equal({"LDAP://dc1/CN=IT\Ops,OU=Groups,DC=example,DC=local", "LDAP://dc1/CN=IT\Ops,OU=Groups,DC=example,DC=local"}, {form.txtUsers.Text, form.txtGroups.Text})
+                        Assert.True(form.Enabled)
                     End Sub)
         Assert.Equal({"Please enter an Active Directory Domain Server name and port number"}, desktop.Messages)
     End Sub

@@ -72,8 +72,9 @@ Public Class frmLookup
             Result = _SelectedItem.SubItems(1).Text
         End If
 
-        ' Hiding keeps the form alive, so the caller can still read Result.
-        Me.Hide()
+        ' Ending the dialog with a result hides it and keeps the form alive, so the caller can still
+        ' read Result; under Mono a dialog hidden with Hide() leaves the manager's window disabled.
+        Me.DialogResult = DialogResult.OK
     End Sub
 
 
