@@ -100,6 +100,19 @@ Public Class ManagerTests
     End Sub
 
     <Fact>
+    Public Sub BrowsePicksTheLogFolder()
+        Dim folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(Directory, "logs")).FullName
+        desktop.OnDialog = Sub(dialog)
+                               Press(dialog.AcceptButton)
+                           End Sub
+        Open(Sub(form)
+                 form.FolderBrowserDialog1.SelectedPath = folder
+                 Press(form.btnLogFile)
+                 Assert.Equal(folder, form.txtLogFile.Text)
+             End Sub)
+    End Sub
+
+    <Fact>
     Public Sub IntervalMustBeNumeric()
         Open(Sub(form)
                  form.txtInterval.Text = "4x"

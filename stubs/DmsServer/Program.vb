@@ -28,8 +28,8 @@ Module Program
             Dim answer As Object
             Try
                 answer = Handle(context.Request, status)
-            Catch ex As KeyNotFoundException
-                status = 404
+            Catch ex As Exception
+                status = If(TypeOf ex Is KeyNotFoundException OrElse TypeOf ex Is IndexOutOfRangeException, 404, 400)
                 answer = New Dictionary(Of String, Object) From {{"error", ex.Message}}
             End Try
             Dim body As Byte() = Text.Encoding.UTF8.GetBytes(json.Serialize(answer))
