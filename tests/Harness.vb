@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Reflection
+Imports System.Security.Cryptography
 Imports System.Threading
 Imports System.Web.Script.Serialization
 Imports Microsoft.Win32
@@ -82,9 +83,10 @@ Public Class DmsStub
         End Using
     End Function
 
-    Public Function User(ByVal library As String, ByVal id As String) As Dictionary(Of String, Object)
-        Dim found As Object() = [Get]("/libraries/" & library & "/users?alias=" & Uri.EscapeDataString(id))
-        Return If(found.Length = 0, Nothing, CType(found(0), Dictionary(Of String, Object)))
+    ' The user, or with kind "groups" the group, whose ID is id; the server's alias search also gives IDs that begin with it.
+    Public Function User(ByVal library As String, ByVal id As String, Optional ByVal kind As String = "users") As Dictionary(Of String, Object)
+        Dim found As Object() = [Get]("/libraries/" & library & "/" & kind & "?alias=" & Uri.EscapeDataString(id))
+        Return found.Cast(Of Dictionary(Of String, Object)).FirstOrDefault(Function(item) CStr(item("id")) = id)
     End Function
 
     Public Function Members(ByVal library As String, ByVal group As String) As List(Of String)
@@ -123,6 +125,15 @@ Public MustInherit Class RegistryTest
 
     Protected Shared Function Base64(ByVal text As String) As String
         Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(text))
+    End Function
+
+    ' A password as the manager now stores it: protected for this machine, then in base64.
+    Protected Shared Function Protect(ByVal text As String) As String
+        Return Convert.ToBase64String(ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(text), Nothing, DataProtectionScope.LocalMachine))
+    End Function
+
+    Protected Shared Function Unprotect(ByVal stored As String) As String
+        Return System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(stored), Nothing, DataProtectionScope.LocalMachine))
     End Function
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose

@@ -91,7 +91,7 @@ Public Class ManagerTests
                  Press(form.btnSaveSettings)
              End Sub)
         Assert.Equal({"Settings saved"}, desktop.Messages)
-        Assert.Equal(Base64("Secret-Pass1"), Registry.GetValue(Key, "Password", ""))
+        Assert.Equal("Secret-Pass1", Unprotect(Registry.GetValue(Key, "Password", "")))
         Open(Sub(form)
                  Assert.Equal({"http://127.0.0.1:9", "wsadmin", "Secret-Pass1", "45", "/var/log/adsync", "2.5 MB"},
                               {form.txtWorksiteServer.Text, form.txtUser.Text, form.txtPassword.Text, form.txtInterval.Text, form.txtLogFile.Text, form.lblMb.Text})
@@ -160,8 +160,9 @@ Public Class ManagerTests
             End Sub)
         Assert.Equal({"Connected to worksite server " & url, "Job Saved"}, desktop.Messages)
         Dim job As String = Key & "\staff"
-        Assert.Equal({"Y", "dc1", "389", "ACTIVE", "Y", "Y", "N", "N", "Y", "DEFSERVER", Base64("Welcome-2026")},
-                     {"Enabled", "ADServer", "Port", "Database", "ExternalUsers", "PreventNOSOverwriting", "RemoveWrongMembers", "CheckForDisabledADUsers", "ClearEmailAddressForDisabledUsers", "DocFileServer", "NewUserPassword"}.Select(Function(name) CStr(Registry.GetValue(job, name, Nothing))))
+        Assert.Equal("Welcome-2026", Unprotect(Registry.GetValue(job, "NewUserPassword", "")))
+        Assert.Equal({"Y", "dc1", "389", "ACTIVE", "Y", "Y", "N", "N", "Y", "DEFSERVER"},
+                     {"Enabled", "ADServer", "Port", "Database", "ExternalUsers", "PreventNOSOverwriting", "RemoveWrongMembers", "CheckForDisabledADUsers", "ClearEmailAddressForDisabledUsers", "DocFileServer"}.Select(Function(name) CStr(Registry.GetValue(job, name, Nothing))))
         Assert.Equal({"SAMAccountName", "displayName", "department", ""},
                      {"Name", "FullName", "Custom1", "Email"}.Select(Function(name) CStr(Registry.GetValue(job & "\ADMapping", name, Nothing))))
     End Sub
@@ -186,16 +187,15 @@ Public Class ManagerTests
                 Press(form.btnSaveJob)
             End Sub)
         Dim weakPassword As String = "Pasword does not mean minimum requirements, at least 12 characters, at least 1 uppercase letter, at least 1 lowercase letter, at least 1 number or special character"
-        ' "Job Saved" follows the refusals that SaveJob itself gives; nothing is saved.
         Assert.Equal({"Connected to worksite server " & url, weakPassword, weakPassword, weakPassword, weakPassword,
-                      "Please select at least one iManage database for the import", "Please enter the Active directory mappings", "Please enter a job name"}, desktop.Messages.Where(Function(m) m <> "Job Saved"))
+                      "Please select at least one iManage database for the import", "Please enter the Active directory mappings", "Please enter a job name"}, desktop.Messages)
         Assert.Null(Registry.LocalMachine.OpenSubKey("Software\TorneFen\ADSyncService\staff"))
     End Sub
 
     <Fact>
     Public Sub JobMenuRenamesDeletesCopiesAndClears()
         SetValues("\alpha", "Enabled", "Y", "ADServer", "dc1", "Port", "389", "NewUserPassword", Base64("Welcome-2026"))
-        SetValues("\alpha\ADMapping", "Name", "SAMAccountName", "FullName", "displayName")
+        SetValues("\alpha\ADMapping", "FullName", "displayName")
         SetValues("\beta", "Enabled", "N")
         desktop.OnDialog = Sub(dialog)
                                dialog.Controls.OfType(Of TextBox).Single.Text = "gamma"
@@ -203,6 +203,11 @@ Public Class ManagerTests
                            End Sub
         Dim url As String = OpenConnected("Secret-Pass1",
             Sub(form)
+                Click(form, "alpha", MouseButtons.Right)
+                Assert.Equal("Welcome-2026", form.txtNewUserPassword.Text)
+                Press(form.mnuRename)
+                Assert.Equal({"alpha", "beta"}, form.lvJobs.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(s) s))
+                SetValues("\alpha\ADMapping", "Name", "SAMAccountName")
                 Click(form, "alpha", MouseButtons.Right)
                 Press(form.mnuRename)
                 Assert.Equal({"beta", "gamma"}, form.lvJobs.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(s) s))
@@ -215,7 +220,7 @@ Public Class ManagerTests
                 Press(form.mnuNewJob)
                 Assert.Equal({"", "", "DEFSERVER"}, {form.txtDomain.Text, form.cboName.Text, form.txtDefaultFileServer.Text})
             End Sub)
-        Assert.Equal({"Connected to worksite server " & url, "Delete job beta?"}, desktop.Messages)
+        Assert.Equal({"Connected to worksite server " & url, "Please enter the Active directory mappings", "Delete job beta?"}, desktop.Messages)
         Assert.Equal({"gamma"}, Registry.LocalMachine.OpenSubKey("Software\TorneFen\ADSyncService").GetSubKeyNames)
         Assert.Equal({"dc1", "displayName"}, {Registry.GetValue(Key & "\gamma", "ADServer", ""), Registry.GetValue(Key & "\gamma\ADMapping", "FullName", "")})
     End Sub

@@ -8,36 +8,37 @@ Public Class ServiceTests
 
     Private Const Data As String = "{""customer_id"": 7, ""logins"": {""wsadmin"": ""Secret-Pass1""}, ""libraries"": {" &
         """ACTIVE"": {""users"": [" &
-        "{""id"": ""AJONES"", ""full_name"": ""A. Jones"", ""allow_logon"": true, ""user_nos"": 2}," &
+        "{""id"": ""AJONES"", ""full_name"": ""A. Jones"", ""allow_logon"": true, ""user_nos"": 2}, {""id"": ""JSMITHSON"", ""user_nos"": 2}," &
         "{""id"": ""OTIMER"", ""email"": ""old.timer@example.local"", ""allow_logon"": true, ""user_nos"": 6}," &
         "{""id"": ""LIVE"", ""allow_logon"": true, ""user_nos"": 6}," &
         "{""id"": ""FORMER"", ""user_nos"": 6}, {""id"": ""KINHOUSE"", ""user_nos"": 6}," &
         "{""id"": ""ECOUNSEL"", ""is_external"": true, ""user_nos"": 6}]," &
-        """groups"": [{""id"": ""LAWYERS"", ""full_name"": ""Lawyers"", ""group_nos"": 2, ""members"": [""AJONES"", ""FORMER"", ""ECOUNSEL"", ""KINHOUSE""]}]}," &
+        """groups"": [{""id"": ""LAWYERS"", ""full_name"": ""Lawyers"", ""group_nos"": 2, ""members"": [""AJONES"", ""FORMER"", ""ECOUNSEL"", ""KINHOUSE""]}, {""id"": ""EXTCOUNSELOLD"", ""group_nos"": 2}]}," &
         """ARCHIVE"": {""users"": [], ""groups"": []}}}"
     Private ReadOnly logs As String = Path.Combine(Directory, "logs")
     Private ReadOnly dms As New DmsStub(Data)
 
     Public Sub New()
         WriteDirectory("dc1", Ldif(""))
-        SetValues("", "Server", dms.Url, "LoginUser", "wsadmin", "Password", Base64("Secret-Pass1"), "IntervalInSeconds", "45", "LogDirectory", logs)
+        SetValues("", "Server", dms.Url, "LoginUser", "wsadmin", "Password", Protect("Secret-Pass1"), "IntervalInSeconds", "45", "LogDirectory", logs)
         SetValues("\staff", "Enabled", "Y", "ADServer", "dc1", "Port", "389", "Database", "ACTIVE,ARCHIVE", "DefaultDatabase", "ACTIVE",
                   "Users", "LDAP://dc1/CN=DMS Users,OU=Groups,DC=example,DC=local", "Groups", "LDAP://dc1/CN=DMS Groups,OU=Groups,DC=example,DC=local",
-                  "NewUserPassword", Base64("Welcome-2026"), "ExternalUsers", "N", "RemoveWrongMembers", "Y", "PreventNOSOverwriting", "N",
+                  "NewUserPassword", Protect("Welcome-2026"), "ExternalUsers", "N", "RemoveWrongMembers", "Y", "PreventNOSOverwriting", "N",
                   "CheckForDisabledADUsers", "Y", "ClearEmailAddressForDisabledUsers", "Y")
         SetValues("\staff\ADMapping", "Name", "SAMAccountName", "FullName", "displayName", "Email", "mail", "Location", "physicalDeliveryOfficeName")
     End Sub
 
     ' DMS Users holds four users and the nested group Contractors; Lawyers and External Counsel are
-    ' the groups inside DMS Groups; PBROWN and OTIMER are disabled. contractorsAlso adds members to Contractors.
+    ' the groups inside DMS Groups; PBROWN and OTIMER are disabled; Ext Contact is a contact, with no
+    ' account name. contractorsAlso adds members to Contractors, separated by ",,".
     Private Shared Function Ldif(ByVal contractorsAlso As String) As String
         Dim users As String = String.Join("", {"John Smith/JSMITH/512/London", "Anna Jones/AJONES/512/", "Peter Brown/PBROWN/514/", "Mary Ann/MARY ANN/512/",
                                                "Old Timer/OTIMER/514/", "Live User/LIVE/512/", "Carl Sub/CSUB/512/", "Ken Inhouse/KINHOUSE/512/", "Eve Counsel/ECOUNSEL/512/"}.Select(
             Function(u) String.Format("dn: CN={0},OU=Staff,DC=example,DC=local{4}objectClass: top{4}objectClass: user{4}sAMAccountName: {1}{4}displayName: {0}{4}mail: {1}@example.local{4}userAccountControl: {2}{4}physicalDeliveryOfficeName: {3}{4}{4}",
                                       u.Split("/"c).Concat({vbLf}).ToArray)))
-        Return users &
+        Return users & "dn: CN=Ext Contact,OU=Staff,DC=example,DC=local" & vbLf & "objectClass: top" & vbLf & "objectClass: contact" & vbLf & "displayName: Ext Contact" & vbLf & vbLf &
             Group("DMS Users", "DMSUSERS", "", "CN=John Smith,OU=Staff", "CN=Anna Jones,OU=Staff", "CN=Peter Brown,OU=Staff", "CN=Mary Ann,OU=Staff", "CN=Contractors,OU=Groups") &
-            Group("Contractors", "CONTRACTORS", "", ("CN=Carl Sub,OU=Staff," & contractorsAlso).TrimEnd(","c).Split({",,"}, StringSplitOptions.None)) &
+            Group("Contractors", "CONTRACTORS", "", ("CN=Carl Sub,OU=Staff,," & contractorsAlso).TrimEnd(","c).Split({",,"}, StringSplitOptions.None)) &
             Group("DMS Groups", "DMSGROUPS", "", "CN=Lawyers,OU=Groups", "CN=External Counsel,OU=Groups") &
             Group("Lawyers", "LAWYERS", "Lawyers of the firm", "CN=John Smith,OU=Staff", "CN=Anna Jones,OU=Staff", "CN=Eve Counsel,OU=Staff", "CN=Ken Inhouse,OU=Staff") &
             Group("External Counsel", "EXTCOUNSEL", "", "CN=Eve Counsel,OU=Staff", "CN=Carl Sub,OU=Staff")
@@ -139,7 +140,7 @@ Public Class ServiceTests
         Dim lines As String() = Pass()
         Dim lawyers As Dictionary(Of String, Object) = dms.Get("/libraries/ACTIVE/groups?alias=LAWYERS")(0)
         Assert.Equal({"Lawyers of the firm", 6, False}, {lawyers("full_name"), lawyers("group_nos"), lawyers("is_external")})
-        Dim counsel As Dictionary(Of String, Object) = dms.Get("/libraries/ACTIVE/groups?alias=EXTCOUNSEL")(0)
+        Dim counsel As Dictionary(Of String, Object) = dms.User("ACTIVE", "EXTCOUNSEL", "groups")
         Assert.Equal({"EXTCOUNSEL", 6, False}, {counsel("full_name"), counsel("group_nos"), counsel("is_external")})
         Assert.Equal({"AJONES", "JSMITH", "KINHOUSE"}, dms.Members("ACTIVE", "LAWYERS"))
         Assert.Equal({"CSUB"}, dms.Members("ACTIVE", "EXTCOUNSEL"))
@@ -182,6 +183,28 @@ Public Class ServiceTests
         Dim lines As String() = Pass()
         Assert.Contains("Synchronising users from CN=DMS Users : 5 users", lines)
         Assert.NotNull(dms.User("ACTIVE", "CSUB"))
+    End Sub
+
+    <Fact>
+    Public Sub AMemberWithoutTheMappedNameIsPassedOverAndTheOthersAreSynced()
+        WriteDirectory("dc1", Ldif("CN=Ext Contact,OU=Staff"))
+        Pass()
+        Assert.NotNull(dms.User("ACTIVE", "JSMITH"))
+        Assert.NotNull(dms.User("ACTIVE", "CSUB"))
+    End Sub
+
+    <Fact>
+    Public Sub ASyncPassThatFailsLeavesTheNextPassFree()
+        SetValues("", "Password", "#")
+        Dim service As New Service1
+        SetPrivateField(service, "t", New Timers.Timer(30000))
+        CallPrivate(service, "CreateLogFile")
+        CallPrivate(service, "SyncProcess")
+        SetValues("", "Password", Protect("Secret-Pass1"))
+        CallPrivate(service, "SyncProcess")
+        CallPrivate(service, "OnStop")
+        Assert.Contains(Log(), Function(l) l.StartsWith("ERROR: in SyncProcess"))
+        Assert.Contains("Processing Job staff", Log())
     End Sub
 
     <Fact>

@@ -49,7 +49,11 @@ Public Class frmLookup
                 '. Add to the list control
                 TempItem = lvResults.Items.Add(TempComputerEntry.Properties("samaccountname").Value)
                 TempItem.SubItems.Add(TempResult.Path)
+                TempComputerEntry.Dispose()
             Next
+            Results.Dispose()
+            TempSearch.Dispose()
+            TempEntry.Dispose()
 
         Catch ex As Exception
             MessageBox.Show("Unable to access Active Directory, please check the Active directory server name")

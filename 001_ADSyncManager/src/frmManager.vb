@@ -56,6 +56,7 @@ Public Class frmManager
             End Using
             response = request.GetResponse()
             json = New System.IO.StreamReader(response.GetResponseStream()).ReadToEnd()
+            response.Close()
             ser = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of Object)(json)
             outtext = ser("access_token")
         Catch ex As Exception
@@ -439,8 +440,9 @@ Public Class frmManager
             If Not blnChecked Then
                 MessageBox.Show("Please select at least one iManage database for the import")
             Else
-                SaveJob(txtJobName.Text)
-                MessageBox.Show("Job Saved", "AD Sync Manager")
+                If SaveJob(txtJobName.Text) Then
+                    MessageBox.Show("Job Saved", "AD Sync Manager")
+                End If
             End If
         Else
             MessageBox.Show("Pasword does not mean minimum requirements, at least 12 characters, at least 1 uppercase letter, at least 1 lowercase letter, at least 1 number or special character")
@@ -449,7 +451,7 @@ Public Class frmManager
     Private Sub mnuRename_Click(sender As Object, e As EventArgs) Handles mnuRename.Click
         RenameJob()
     End Sub
-    Private Sub SaveJob(jobName As String)
+    Private Function SaveJob(jobName As String) As Boolean
         Dim strDatabase As String = ""
         Dim strEnteredPassword As String
         If txtJobName.Text <> "" Then
@@ -517,6 +519,7 @@ Public Class frmManager
                 Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TorneFen\ADSyncService\" & jobName & "\ADMapping", "Extension", cboExtension.Text)
                 Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TorneFen\ADSyncService\" & jobName & "\ADMapping", "Fax", cboFax.Text)
                 LoadJobs()
+                Return True
             Else
                 MessageBox.Show("Please enter the Active directory mappings", "AD Sync Manager")
                 Me.tabJob.SelectedTab = TabADMapping
@@ -525,7 +528,8 @@ Public Class frmManager
             MessageBox.Show("Please enter a job name", "AD Sync Manager")
             txtJobName.Focus()
         End If
-    End Sub
+        Return False
+    End Function
 
     Private Sub RenameJob()
         Dim li As ListViewItem = Nothing
@@ -534,10 +538,11 @@ Public Class frmManager
         If li IsNot Nothing Then
             strNewJobName = InputBox("Job Name", "Rename Job", li.Text)
             If strNewJobName <> "" AndAlso strNewJobName.ToUpper <> li.Text.ToUpper Then
-                SaveJob(strNewJobName)
-                DeleteJob(li.Text)
-                LoadJobs()
-                ClearJobFields()
+                If SaveJob(strNewJobName) Then
+                    DeleteJob(li.Text)
+                    LoadJobs()
+                    ClearJobFields()
+                End If
             End If
         End If
     End Sub
@@ -685,6 +690,7 @@ Public Class frmManager
             Dim myHttpWebResponse As Net.HttpWebResponse = myHttpWebRequest.GetResponse()
             Dim sr As New IO.StreamReader(myHttpWebResponse.GetResponseStream, System.Text.Encoding.UTF8)
             jsonstring = sr.ReadToEnd
+            myHttpWebResponse.Close()
             Return New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(jsonstring)
         Catch ex As Exception
         End Try
@@ -743,7 +749,8 @@ Public Class frmManager
         Try
 
             Dim encData_byte As Byte() = New Byte(sData.Length - 1) {}
-            encData_byte = System.Text.Encoding.UTF8.GetBytes(sData)
+            ' The passwords are protected for this machine (DPAPI) before they go to the registry
+            encData_byte = System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(sData), Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
             Dim encodedData As String = Convert.ToBase64String(encData_byte)
             Return encodedData
         Catch ex As Exception
@@ -756,6 +763,11 @@ Public Class frmManager
         Dim utf8Decode As System.Text.Decoder = encoder.GetDecoder()
 
         Dim todecode_byte As Byte() = Convert.FromBase64String(sData)
+        ' A password saved before it was protected, or none, is read as it stands
+        Try
+            todecode_byte = System.Security.Cryptography.ProtectedData.Unprotect(todecode_byte, Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
+        Catch ex As System.Security.Cryptography.CryptographicException
+        End Try
         Dim charCount As Integer = utf8Decode.GetCharCount(todecode_byte, 0, todecode_byte.Length)
         Dim decoded_char As Char() = New Char(charCount - 1) {}
         utf8Decode.GetChars(todecode_byte, 0, todecode_byte.Length, decoded_char, 0)

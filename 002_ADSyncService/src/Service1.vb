@@ -431,6 +431,7 @@ Public Class Service1
                                 End If
                             End If
                         Next
+                        k.Close()
                     Else
                         WriteLog(True, "Error: No auth token received from logon attempt", False)
                     End If
@@ -439,6 +440,7 @@ Public Class Service1
                 ' release sync flag
                 bolProcessing = False
             Catch ex As Exception
+                bolProcessing = False
                 Dim st As New StackTrace(ex, True)
                 Dim output As String = st.ToString()
                 output = output.Substring(output.IndexOf(":line ") + 6)
@@ -524,6 +526,9 @@ Public Class Service1
                             Else
                                 ' no disabled account found
                             End If
+                            sr.Dispose()
+                            Src.Dispose()
+                            DirEntry.Dispose()
                         Catch ex As Exception
 
                         End Try
@@ -653,6 +658,7 @@ Public Class Service1
             Dim response As HttpWebResponse = request.GetResponse
             Dim sr = New StreamReader(response.GetResponseStream(), Encoding.UTF8)
             jsonstring = sr.ReadToEnd
+            response.Close()
             Return New JavaScriptSerializer().DeserializeObject(jsonstring)
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
@@ -697,6 +703,7 @@ Public Class Service1
             Dim sr = New StreamReader(Response.GetResponseStream())
             Dim strJson As String
             strJson = sr.ReadToEnd
+            Response.Close()
 
             Json = New JavaScriptSerializer().Deserialize(Of Object)(strJson)
             strToken = Json("access_token")
@@ -807,7 +814,7 @@ Public Class Service1
                     If imobjects.containsKey("data") Then
                         imobjects = imobjects("data")
                         'or check for members in list of groups
-                        If imobjects.length > 0 Then
+                        If Array.Exists(CType(imobjects, Object()), Function(o) o("id").ToString.ToUpper = grpName.ToUpper) Then
                             For Each imobject In imobjects
                                 ' Need to check the case of the group name in DMS - should be all upper case
                                 If imobject("id").ToString.ToUpper = grpName.ToUpper Then
@@ -937,7 +944,7 @@ Public Class Service1
                     bolInADGroup = True
                     bolInMulGroup = False
                     For Each objADUser In objADUsers
-                        If objADUser.Name.ToUpper = imobject("id").ToUpper Then
+                        If UCase(objADUser.Name) = imobject("id").ToUpper Then
                             bolInMulGroup = True
                             bolInADGroup = False
 
@@ -1267,7 +1274,7 @@ Public Class Service1
                     'check here for the user (not group)
                     bolFound = False
                     For Each adu As ADUser In users
-                        If adu.Name.ToUpper = DirMember.Properties(strName).Value.toupper Then
+                        If UCase(adu.Name) = UCase(CStr(DirMember.Properties(strName).Value)) Then
                             bolFound = True
                             Exit For
                         End If
@@ -1426,7 +1433,7 @@ Public Class Service1
                             If imobjects IsNot Nothing Then
                                 If imobjects.containsKey("data") Then
                                     imobjects = imobjects("data")
-                                    If imobjects.length > 0 Then
+                                    If Array.Exists(CType(imobjects, Object()), Function(o) o("id").ToString.ToUpper = user.Name.ToUpper) Then
                                         For Each imobject In imobjects
                                             If imobject("id").ToString.ToUpper = user.Name.ToUpper Then
                                                 ' user exists - update the user
@@ -1694,6 +1701,11 @@ Public Class Service1
         Dim utf8Decoder As System.Text.Decoder = encoder.GetDecoder()
 
         Dim base64Byte() As Byte = System.Convert.FromBase64String(sData)
+        ' The manager protects the passwords for this machine (DPAPI); one saved before that, or none, is read as it stands
+        Try
+            base64Byte = System.Security.Cryptography.ProtectedData.Unprotect(base64Byte, Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
+        Catch ex As System.Security.Cryptography.CryptographicException
+        End Try
 
         Dim charCount As Integer = utf8Decoder.GetCharCount(base64Byte, 0, base64Byte.Length)
         Dim decodedChar(charCount - 1) As Char

@@ -71,6 +71,11 @@ Public Class DirectoryEntry
         Return members
     End Function
 
+    ' Drops the entry read from the directory; it is read again if the object is used after.
+    Public Sub Dispose()
+        entry = Nothing
+    End Sub
+
     Friend ReadOnly Property ServerName As String
         Get
             Return server

@@ -31,6 +31,10 @@ Public Class DirectorySearcher
         Return results
     End Function
 
+    ' A search holds nothing open between calls here.
+    Public Sub Dispose()
+    End Sub
+
     Private Shared Function Matches(ByVal filterText As String, ByVal entry As LdifEntry) As Boolean
         Dim inner As String = filterText.Trim
         inner = inner.Substring(1, inner.Length - 2)
@@ -59,6 +63,10 @@ End Class
 
 Public Class SearchResultCollection
     Inherits List(Of SearchResult)
+
+    Public Sub Dispose()
+        Clear()
+    End Sub
 End Class
 
 Public Class SearchResult

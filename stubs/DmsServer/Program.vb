@@ -78,7 +78,7 @@ Module Program
         Select Case String.Join(" ", method, path.Length, path(7))
             Case "GET 8 users"
                 Dim alias_ As String = request.QueryString("alias")
-                If alias_ IsNot Nothing Then Return Wrap(FindAll(users, alias_))
+                If alias_ IsNot Nothing Then Return Wrap(Search(users, alias_))
                 If request.QueryString("allow_logon") = "true" AndAlso request.QueryString("nos") = "nt_ads" Then
                     Return Wrap(users.Where(Function(u) CBool(u("allow_logon")) AndAlso CInt(u("user_nos")) = 6).ToList)
                 End If
@@ -92,7 +92,7 @@ Module Program
                 Merge(user, posted)
                 Return Wrap(user)
             Case "GET 8 groups"
-                Return Wrap(FindAll(groups, If(request.QueryString("alias"), "")).Select(AddressOf GroupFields).ToList)
+                Return Wrap(Search(groups, If(request.QueryString("alias"), "")).Select(AddressOf GroupFields).ToList)
             Case "POST 8 groups"
                 Dim group As Dictionary(Of String, Object) = NewGroup(groups.Count + 1, posted)
                 library("groups") = groups.Concat({group}).ToArray
@@ -132,6 +132,11 @@ Module Program
 
     Private Function Wrap(ByVal value As Object) As Dictionary(Of String, Object)
         Return New Dictionary(Of String, Object) From {{"data", value}}
+    End Function
+
+    ' The alias search: every item whose ID begins with the text, in any case.
+    Private Function Search(ByVal items As Object(), ByVal text As String) As List(Of Dictionary(Of String, Object))
+        Return items.Cast(Of Dictionary(Of String, Object)).Where(Function(item) CStr(item("id")).StartsWith(text, StringComparison.OrdinalIgnoreCase)).ToList
     End Function
 
     Private Function FindAll(ByVal items As Object(), ByVal id As String) As List(Of Dictionary(Of String, Object))
