@@ -461,23 +461,14 @@ Public Class Service1
         Dim jsonuser As Object
         Dim UserAccountControl As Integer
         Dim result As Object
-        Dim bolHeartBeat As Boolean
-        Dim strVal As String
-        Dim bolVerbose As Boolean
         Try
             ' --------------------------------------------------------------------
             ' Get the list of users from this library with allow logon set to true
             ' Find out if they are disabled in AD. If so then set allow logon to false in the library
             ' --------------------------------------------------------------------
 
-            bolVerbose = True
-            strVal = "Checking for disabled users in Active Directory " + ldappath
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
-            bolHeartBeat = True
-            strVal = "Checking for disabled users in database " + imandb
-            bolVerbose = False
-            WriteLog(bolHeartBeat, strVal, bolVerbose)
+            WriteLog(True, "Checking for disabled users in Active Directory " + ldappath, False)
+            WriteLog(True, "Checking for disabled users in database " + imandb, False)
 
             endpoint = "/libraries/" + imandb + "/users?nos=nt_ads&total=true&limit=9999&allow_logon=true"
             'get the users
@@ -516,10 +507,7 @@ Public Class Service1
                                     End If
                                     endpoint = "/libraries/" + jsonuser("database") + "/users/" + jsonuser("id")
                                     result = RestCall(endpoint, "PATCH", JsonConvert.SerializeObject(userObj))
-                                    bolVerbose = True
-                                    strVal = "(" + jsonuser("database") + ") User " + jsonuser("id") + " disabled"
-                                    bolHeartBeat = False
-                                    WriteLog(bolVerbose, strVal, bolHeartBeat)
+                                    WriteLog(True, "(" + jsonuser("database") + ") User " + jsonuser("id") + " disabled", False)
                                 Else
                                     ' enabled account - do nowt
                                 End If
@@ -540,10 +528,7 @@ Public Class Service1
             Dim output As String = st.ToString()
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
-            bolVerbose = True
-            strVal = "ERROR: in CheckForDisabledADUsers: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
+            WriteLog(True, "ERROR: in CheckForDisabledADUsers: Line number " & output & " : " & ex.Message, False)
         End Try
     End Sub
 
@@ -732,19 +717,13 @@ Public Class Service1
         Dim grpMember As DirectoryEntry
         Dim grpName As String = ""
         Dim grpDescription As String = ""
-        Dim bolHeartBeat As Boolean
-        Dim strVal As String
-        Dim bolVerbose As Boolean
 
         ' for each group in the ad org unit, check for users in the database
         Try
             If strGroupText <> "" Then
                 objADGroupEntry = New DirectoryEntry(strGroupText)
                 If Not (objADGroupEntry Is Nothing) Then
-                    bolVerbose = True
-                    strVal = "Group found for Group sync : " & objADGroupEntry.Path
-                    bolHeartBeat = False
-                    WriteLog(bolVerbose, strVal, bolHeartBeat)
+                    WriteLog(True, "Group found for Group sync : " & objADGroupEntry.Path, False)
                     For Each m In objADGroupEntry.Invoke("members", Nothing)
                         grpMember = New DirectoryEntry(m)
                         If grpMember.SchemaClassName = "group" Then
@@ -768,14 +747,8 @@ Public Class Service1
             Dim output As String = st.ToString()
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
-            bolVerbose = True
-            strVal = "ERROR: in SyncADSGroups: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
-            bolHeartBeat = True
-            strVal = "Error locating " & strGroupText
-            bolVerbose = False
-            WriteLog(bolHeartBeat, strVal, bolVerbose)
+            WriteLog(True, "ERROR: in SyncADSGroups: Line number " & output & " : " & ex.Message, False)
+            WriteLog(True, "Error locating " & strGroupText, False)
         End Try
     End Sub
 
@@ -789,9 +762,6 @@ Public Class Service1
         Dim arrdbstring As String()
         Dim string1 As String
         Dim i As Integer = 0
-        Dim bolHeartBeat As Boolean
-        Dim strVal As String
-        Dim bolVerbose As Boolean
 
         Try
             grpName = Replace(grpName, "'", "", , , vbTextCompare)
@@ -819,10 +789,7 @@ Public Class Service1
                                 ' Need to check the case of the group name in DMS - should be all upper case
                                 If imobject("id").ToString.ToUpper = grpName.ToUpper Then
                                     ' group already exists, update it
-                                    bolVerbose = True
-                                    strVal = "(" + string1 + ") Updating Group : " + grpName + " (" + grpDescription + ")"
-                                    bolHeartBeat = False
-                                    WriteLog(bolVerbose, strVal, bolHeartBeat)
+                                    WriteLog(True, "(" + string1 + ") Updating Group : " + grpName + " (" + grpDescription + ")", False)
 
                                     'update group
                                     Dim userObj As New Dictionary(Of String, Object)()
@@ -851,10 +818,7 @@ Public Class Service1
                             Next
                         Else
                             'add group
-                            bolHeartBeat = True
-                            strVal = "(" + string1 + ") Adding Group: " + grpName
-                            bolVerbose = False
-                            WriteLog(bolHeartBeat, strVal, bolVerbose)
+                            WriteLog(True, "(" + string1 + ") Adding Group: " + grpName, False)
                             Dim userObj As New Dictionary(Of String, Object)()
                             userObj.Add("database", string1)
                             userObj.Add("full_name", grpDescription)
@@ -895,10 +859,7 @@ Public Class Service1
             Dim output As String = st.ToString()
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
-            bolVerbose = True
-            strVal = "ERROR: in SyncIManageGroup: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
+            WriteLog(True, "ERROR: in SyncIManageGroup: Line number " & output & " : " & ex.Message, False)
         End Try
     End Sub
 
@@ -1171,9 +1132,6 @@ Public Class Service1
         Dim objADUsers As ADUserCollection
         Dim ldappath As String
         Dim objADGroupEntry As DirectoryEntry
-        Dim bolHeartBeat As Boolean
-        Dim strVal As String
-        Dim bolVerbose As Boolean
 
         Try
             ' sync users - only in a single database
@@ -1184,10 +1142,7 @@ Public Class Service1
             If strUsers <> "" Then
                 objADGroupEntry = New DirectoryEntry(strUsers)
                 If Not (objADGroupEntry Is Nothing) Then
-                    bolVerbose = True
-                    strVal = "Group found for User sync : " & objADGroupEntry.Name
-                    bolHeartBeat = False
-                    WriteLog(bolVerbose, strVal, bolHeartBeat)
+                    WriteLog(True, "Group found for User sync : " & objADGroupEntry.Name, False)
                     'initialise collection of checked groups for recursive group account checking
                     colGroups = New Collection()
 
@@ -1209,14 +1164,8 @@ Public Class Service1
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
 
-            bolVerbose = True
-            strVal = "ERROR: in SyncUsers: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
-            bolHeartBeat = True
-            strVal = "Error locating " & strUsers
-            bolVerbose = False
-            WriteLog(bolHeartBeat, strVal, bolVerbose)
+            WriteLog(True, "ERROR: in SyncUsers: Line number " & output & " : " & ex.Message, False)
+            WriteLog(True, "Error locating " & strUsers, False)
         End Try
     End Sub
 
@@ -1224,9 +1173,6 @@ Public Class Service1
         Dim m As Object
         Dim DirMember As DirectoryEntry
         Dim bolFound As Boolean
-        Dim strVal As String
-        Dim bolHeartBeat As Boolean
-        Dim bolVerbose As Boolean
 
 
         Try
@@ -1381,10 +1327,7 @@ Public Class Service1
             Dim output As String = st.ToString()
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
-            bolVerbose = True
-            strVal = "ERROR: in MembersOfADSGroup: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
+            WriteLog(True, "ERROR: in MembersOfADSGroup: Line number " & output & " : " & ex.Message, False)
         End Try
     End Function
 
@@ -1398,9 +1341,6 @@ Public Class Service1
         Dim arrdbstring As String()
         Dim string1 As String
         Dim i As Integer = 0
-        Dim bolHeartBeat As Boolean
-        Dim strVal As String
-        Dim bolVerbose As Boolean
 
         arrdbstring = dbstring.Split(",")
         For Each string1 In arrdbstring
@@ -1421,10 +1361,7 @@ Public Class Service1
                         ' user.name cannot contain spaces - Id is set to name
                         If user.Name.Contains(" ") Then
                             'output error to log
-                            bolVerbose = True
-                            strVal = "(" & string1 & " from AD Group " & user.SourceGroup & ") Unable to process user " & user.Name & ", user ID must not contain spaces"
-                            bolHeartBeat = False
-                            WriteLog(bolVerbose, strVal, bolHeartBeat)
+                            WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Unable to process user " & user.Name & ", user ID must not contain spaces", False)
                             countUsersNotAdded += 1
                         Else
                             strEndpoint = "/libraries/" & string1 & "/users?alias=" & user.Name
@@ -1629,9 +1566,6 @@ Public Class Service1
         Dim childGroups As New ADSGroupCollection
         Dim m As Object
         Dim DirMember As DirectoryEntry
-        Dim strVal As String
-        Dim bolHeartBeat As Boolean
-        Dim bolVerbose As Boolean
 
 
         Try
@@ -1656,10 +1590,7 @@ Public Class Service1
             Dim output As String = st.ToString()
             output = output.Substring(output.IndexOf(":line ") + 6)
             output = output.Replace(vbCrLf, "")
-            bolVerbose = True
-            strVal = "ERROR: in GetSubGroups: Line number " & output & " : " & ex.Message
-            bolHeartBeat = False
-            WriteLog(bolVerbose, strVal, bolHeartBeat)
+            WriteLog(True, "ERROR: in GetSubGroups: Line number " & output & " : " & ex.Message, False)
         End Try
         Return childGroups
     End Function
