@@ -60,7 +60,7 @@ Public Class Service1
 
     Private Sub CreateLogFile()
         Try
-            strLogfile = CType(Registry.GetValue(REGLOC & "\" & APPREG, "LogDirectory", Application.StartupPath), String)
+            strLogfile = Registry.GetValue(REGLOC & "\" & APPREG, "LogDirectory", Application.StartupPath)
             Dim info As DirectoryInfo
             If strLogfile = "" Then
                 strLogfile = Application.StartupPath & "\ADSyncService"
@@ -315,7 +315,7 @@ Public Class Service1
         Try
             If Not bolProcessing Then
                 ' get interval
-                interval = Registry.GetValue(REGLOC & "\" & APPREG, "IntervalInSeconds", CType("60", String))
+                interval = Registry.GetValue(REGLOC & "\" & APPREG, "IntervalInSeconds", "60")
                 If IsNumeric(interval) = True Then
                     intInterval = CLng(CDbl(interval) * 1000)
                 Else
@@ -396,10 +396,10 @@ Public Class Service1
             bolProcessing = True
             Try
 
-                strADServer = CType(Registry.GetValue(REGLOC & "\" & APPREG, "Server", CType("", String)), String)
-                strUser = CType(Registry.GetValue(REGLOC & "\" & APPREG, "LoginUser", CType("", String)), String)
-                strEmail = CType(Registry.GetValue(REGLOC & "\" & APPREG, "Password", CType("", String)), String)
-                strPassword = base64Decode(CType(strEmail, String))
+                strADServer = Registry.GetValue(REGLOC & "\" & APPREG, "Server", "")
+                strUser = Registry.GetValue(REGLOC & "\" & APPREG, "LoginUser", "")
+                strEmail = Registry.GetValue(REGLOC & "\" & APPREG, "Password", "")
+                strPassword = base64Decode(strEmail)
 
                 bolJobFinished = False
 
@@ -426,7 +426,7 @@ Public Class Service1
                             Else
                                 strID = arrSubKeys(intIndex).ToString
 
-                                If CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Enabled", CType("N", String)), String).ToString.ToUpper = "Y" Then
+                                If CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Enabled", "N"), String).ToUpper = "Y" Then
                                     ProcessJob(strID)
                                 End If
                             End If
@@ -567,26 +567,26 @@ Public Class Service1
             WriteLog(True, "Processing Job " & strID, False)
             'sync job
             If x_auth_token <> "" Then
-                strADServer = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", CType("", String)), String)
+                strADServer = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", "")
                 WriteLog(True, "AD Server=" & strADServer, False)
-                strPort = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Port", CType("", String)), String)
+                strPort = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Port", "")
                 WriteLog(True, "Port=" & strPort, False)
-                strDatabases = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Database", CType("", String)), String)
+                strDatabases = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Database", "")
                 WriteLog(True, "Databases=" & strDatabases, False)
                 'get default database
-                strDefaultDB = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "DefaultDatabase", CType("", String)), String)
+                strDefaultDB = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "DefaultDatabase", "")
                 WriteLog(True, "Default Database=" & strDefaultDB, False)
-                strDocServer = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "DocFileServer", CType("DEFSERVER", String)), String)
+                strDocServer = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "DocFileServer", "DEFSERVER")
                 WriteLog(True, "Default File Server=" & strDocServer, False)
-                strGroups = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Groups", CType("", String)), String)
+                strGroups = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Groups", "")
                 WriteLog(True, "Groups=" & strGroups, False)
-                strUsers = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Users", CType("", String)), String)
+                strUsers = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "Users", "")
                 WriteLog(True, "Users=" & strUsers, False)
-                strNewUserPassword = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "NewUserPassword", CType("", String)), String)
-                strNewPassword = base64Decode(CType(strNewUserPassword, String))
-                strExternalUser = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ExternalUsers", CType("N", String)), String)
+                strNewUserPassword = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "NewUserPassword", "")
+                strNewPassword = base64Decode(strNewUserPassword)
+                strExternalUser = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ExternalUsers", "N")
                 WriteLog(True, "External Users=" & strExternalUser, False)
-                strRemoval = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "RemoveWrongMembers", CType("Y", String)), String)
+                strRemoval = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "RemoveWrongMembers", "Y")
                 WriteLog(True, "Remove wrong users from internal/external groups=" & strRemoval, False)
 
 
@@ -804,7 +804,7 @@ Public Class Service1
                                     Else
                                         userObj.Add("is_external", False)
                                     End If
-                                    preventnos = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "PreventNOSOverwriting", CType("N", String)), String)
+                                    preventnos = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "PreventNOSOverwriting", "N")
                                     If preventnos.ToUpper = "N" Then
                                         userObj.Add("group_nos", 6)
                                     Else
@@ -885,7 +885,7 @@ Public Class Service1
             countGroupDMSGroupMembership = 0
             countGroupADGroupMembership = 0
 
-            strRemoveWrongMembers = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "RemoveWrongMembers", CType("Y", String)), String)
+            strRemoveWrongMembers = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "RemoveWrongMembers", "Y")
 
 
             colGroups = New Collection()
@@ -1180,16 +1180,16 @@ Public Class Service1
             ' get members in child groups
             Dim strCustom1, strCustom2, strCustom3, strEmail, strExtension, strFax, strFullname, strLocation, strName, strPhone As String
 
-            strCustom1 = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom1", CType("", String)), String)
-            strCustom2 = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom2", CType("", String)), String)
-            strCustom3 = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom3", CType("", String)), String)
-            strEmail = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Email", CType("", String)), String)
-            strExtension = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Extension", CType("", String)), String)
-            strFax = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Fax", CType("", String)), String)
-            strFullname = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "FullName", CType("", String)), String)
-            strLocation = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Location", CType("", String)), String)
-            strName = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Name", CType("", String)), String)
-            strPhone = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Phone", CType("", String)), String)
+            strCustom1 = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom1", "")
+            strCustom2 = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom2", "")
+            strCustom3 = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Custom3", "")
+            strEmail = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Email", "")
+            strExtension = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Extension", "")
+            strFax = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Fax", "")
+            strFullname = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "FullName", "")
+            strLocation = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Location", "")
+            strName = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Name", "")
+            strPhone = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID & "\ADMapping", "Phone", "")
 
             MembersOfADSGroup = Nothing
             If users Is Nothing Then
@@ -1442,7 +1442,7 @@ Public Class Service1
                                                 Else
                                                     userObj.Add("is_external", False)
                                                 End If
-                                                preventnos = CType(Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "PreventNOSOverwriting", CType("N", String)), String)
+                                                preventnos = Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "PreventNOSOverwriting", "N")
                                                 If preventnos.ToUpper = "N" Then
                                                     userObj.Add("user_nos", 6)
                                                 End If
@@ -1554,8 +1554,8 @@ Public Class Service1
             WriteLog(True, "(" & string1 & ") User Count:Users updated " & countUsersUpdated.ToString, False)
             WriteLog(True, "(" & string1 & ") User Count:Users failed to add " & countUsersNotAdded.ToString, False)
 
-            If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "CheckForDisabledADUsers", CType("Y", String)) = "Y" Then
-                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", CType("", String)), string1, strID)
+            If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "CheckForDisabledADUsers", "Y") = "Y" Then
+                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", ""), string1, strID)
             End If
 
         Next
