@@ -37,7 +37,7 @@ Public Class frmLookup
 
             Dim Results As SearchResultCollection
             Dim TempResult As SearchResult
-            Dim TempComputerEntry As DirectoryEntry
+            Dim TempGroupEntry As DirectoryEntry
             Dim TempItem As ListViewItem
             '. Do the search
             Results = TempSearch.FindAll()
@@ -45,11 +45,11 @@ Public Class frmLookup
             lvResults.Items.Clear()
             For Each TempResult In Results
                 '. Create a new entry from the result
-                TempComputerEntry = TempResult.GetDirectoryEntry()
+                TempGroupEntry = TempResult.GetDirectoryEntry()
                 '. Add to the list control
-                TempItem = lvResults.Items.Add(TempComputerEntry.Properties("samaccountname").Value)
+                TempItem = lvResults.Items.Add(TempGroupEntry.Properties("samaccountname").Value)
                 TempItem.SubItems.Add(TempResult.Path)
-                TempComputerEntry.Dispose()
+                TempGroupEntry.Dispose()
             Next
             Results.Dispose()
             TempSearch.Dispose()

@@ -384,35 +384,35 @@ Public Class Service1
         Dim arrSubKeys() As String
         Dim intIndex As Integer
         Dim strID As String = ""
-        Dim strADServer As String
+        Dim strServer As String
         Dim strUser As String
         Dim strPassword As String
         Dim strApiEndpoint As String
-        Dim strJobValue As Object
-        Dim strEmail As String
+        Dim result As Object
+        Dim strEncodedPassword As String
         Dim bolJobFinished As Boolean
 
         If Not bolProcessing Then
             bolProcessing = True
             Try
 
-                strADServer = Registry.GetValue(REGLOC & "\" & APPREG, "Server", "")
+                strServer = Registry.GetValue(REGLOC & "\" & APPREG, "Server", "")
                 strUser = Registry.GetValue(REGLOC & "\" & APPREG, "LoginUser", "")
-                strEmail = Registry.GetValue(REGLOC & "\" & APPREG, "Password", "")
-                strPassword = base64Decode(strEmail)
+                strEncodedPassword = Registry.GetValue(REGLOC & "\" & APPREG, "Password", "")
+                strPassword = base64Decode(strEncodedPassword)
 
                 bolJobFinished = False
 
-                x_auth_token = LoginOAuth(strADServer, strUser, strPassword)
+                x_auth_token = LoginOAuth(strServer, strUser, strPassword)
                 If x_auth_token <> "" Then
                     'get customer endpoint
-                    strApiEndpoint = strADServer & "/api"
-                    strJobValue = RestCall(strApiEndpoint, "Get")
+                    strApiEndpoint = strServer & "/api"
+                    result = RestCall(strApiEndpoint, "Get")
                     'set customerendpoint value
-                    If strJobValue IsNot Nothing Then
-                        customerendpoint = strADServer & "/work/api/v2/customers/" & strJobValue("data")("user")("customer_id")
+                    If result IsNot Nothing Then
+                        customerendpoint = strServer & "/work/api/v2/customers/" & result("data")("user")("customer_id")
 
-                        WriteLog(True, "Connected to server " & strADServer & " as user " & strUser, False)
+                        WriteLog(True, "Connected to server " & strServer & " as user " & strUser, False)
                         WriteLog(True, "Check for disabled users in AD: " + Registry.GetValue(REGLOC & "\" & APPREG, "CheckForDisabledADUsers", "Y"), False)
                         WriteLog(True, "Clear email address for disabled users: " + Registry.GetValue(REGLOC & "\" & APPREG, "ClearEmailAddressForDisabledUsers", "N"), False)
 
@@ -560,7 +560,7 @@ Public Class Service1
         Dim strNewPassword As String = ""
         Dim strNewUserPassword As String = ""
         Dim strRemoval As String = ""
-        Dim deftDatabase As Boolean
+        Dim bolDefaultDBExists As Boolean
 
         Try
             WriteLog(True, "--------------------------------------------------------------------------", False)
@@ -591,8 +591,8 @@ Public Class Service1
 
 
                 ' sync users
-                deftDatabase = DefaultDatabaseExists(strDefaultDB)
-                If deftDatabase = True Then
+                bolDefaultDBExists = DefaultDatabaseExists(strDefaultDB)
+                If bolDefaultDBExists = True Then
                     SyncUsers(strADServer, strPort, strUsers, strDatabases, strDefaultDB, strNewPassword, strDocServer, strExternalUser, strID)
                 Else
                     WriteLog(True, "Default Database " & strDefaultDB & " does not exist. Unable to synchronise users for job id : " & strID, False)
@@ -760,7 +760,7 @@ Public Class Service1
         Dim imobject As Object = Nothing
         Dim preventnos As String = "N"
         Dim arrdbstring As String()
-        Dim string1 As String
+        Dim strDatabase As String
         Dim i As Integer = 0
 
         Try
@@ -771,14 +771,14 @@ Public Class Service1
             'Group ID same as name (unique)
             'maybe dbstring is databases separated by a character
             arrdbstring = dbstring.Split(",")
-            For Each string1 In arrdbstring
+            For Each strDatabase In arrdbstring
                 i = i + 1
                 'limit to 1 database if not licensed
                 If Not bolLicensedADSync And i > 1 Then
                     Exit For
                 End If
 
-                strEndpoint = "/libraries/" & string1 & "/groups?alias=" & grpName
+                strEndpoint = "/libraries/" & strDatabase & "/groups?alias=" & grpName
                 imobjects = RestCall(strEndpoint, "GET")
                 If imobjects IsNot Nothing Then
                     If imobjects.containsKey("data") Then
@@ -789,11 +789,11 @@ Public Class Service1
                                 ' Need to check the case of the group name in DMS - should be all upper case
                                 If imobject("id").ToString.ToUpper = grpName.ToUpper Then
                                     ' group already exists, update it
-                                    WriteLog(True, "(" + string1 + ") Updating Group : " + grpName + " (" + grpDescription + ")", False)
+                                    WriteLog(True, "(" + strDatabase + ") Updating Group : " + grpName + " (" + grpDescription + ")", False)
 
                                     'update group
                                     Dim userObj As New Dictionary(Of String, Object)()
-                                    userObj.Add("database", string1)
+                                    userObj.Add("database", strDatabase)
                                     userObj.Add("full_name", grpDescription)
                                     userObj.Add("group_number", imobject("group_number"))
                                     userObj.Add("enabled", imobject("enabled"))
@@ -811,16 +811,16 @@ Public Class Service1
                                         userObj.Add("group_nos", imobject("group_nos"))
                                     End If
 
-                                    strEndpoint = "/libraries/" & string1 & "/groups/" & grpName
+                                    strEndpoint = "/libraries/" & strDatabase & "/groups/" & grpName
                                     RestCall(strEndpoint, "PUT", JsonConvert.SerializeObject(userObj))
                                     Exit For
                                 End If
                             Next
                         Else
                             'add group
-                            WriteLog(True, "(" + string1 + ") Adding Group: " + grpName, False)
+                            WriteLog(True, "(" + strDatabase + ") Adding Group: " + grpName, False)
                             Dim userObj As New Dictionary(Of String, Object)()
-                            userObj.Add("database", string1)
+                            userObj.Add("database", strDatabase)
                             userObj.Add("full_name", grpDescription)
                             userObj.Add("id", grpName)
                             userObj.Add("group_nos", 6)
@@ -831,20 +831,20 @@ Public Class Service1
                                 userObj.Add("is_external", False)
                             End If
 
-                            strEndpoint = "/libraries/" & string1 & "/groups"
+                            strEndpoint = "/libraries/" & strDatabase & "/groups"
                             imobject = RestCall(strEndpoint, "POST", JsonConvert.SerializeObject(userObj))
                         End If
                         ' Sync the group members 
                         If imobject IsNot Nothing Then
                             ' look up the group again to sync its members
-                            strEndpoint = "/libraries/" & string1 & "/groups?alias=" & grpName
+                            strEndpoint = "/libraries/" & strDatabase & "/groups?alias=" & grpName
                             imobjects = RestCall(strEndpoint, "GET")
                             If imobjects IsNot Nothing Then
                                 If imobjects.containsKey("data") Then
                                     imobjects = imobjects("data")
                                     For Each imobject In imobjects
                                         If imobject("id").ToString.ToUpper = grpName.ToUpper Then
-                                            SyncMembers(string1, adobject, imobject, strExternal, strID)
+                                            SyncMembers(strDatabase, adobject, imobject, strExternal, strID)
                                             Exit For
                                         End If
                                     Next
@@ -871,10 +871,10 @@ Public Class Service1
         Dim imobject As Object
         Dim bolInADGroup As Boolean
         Dim bolInMulGroup As Boolean
-        Dim atm As Object
+        Dim imuser As Object
         Dim strRemoveWrongMembers As String
-        Dim msg1DMS As String = ""
-        Dim msg1AD As String = ""
+        Dim strGroupType As String = ""
+        Dim strUserType As String = ""
 
         Try
             countGroupUsersAddedToDMSGroup = 0
@@ -964,10 +964,10 @@ Public Class Service1
                 'add members
                 For Each objADUser In objADUsers
                     'check if user exists in library
-                    atm = UserExists(db, objADUser.Name)
-                    If atm IsNot Nothing Then
+                    imuser = UserExists(db, objADUser.Name)
+                    If imuser IsNot Nothing Then
                         'check if user is external or internal and that this is the same as group
-                        If imgroup("is_external") = atm("is_external") Then
+                        If imgroup("is_external") = imuser("is_external") Then
                             If Not UserInGroup(db, objADUser.Name, imgroup("id")) Then
                                 WriteLog(True, "(" + db + ":" + imgroup("id") + " from AD Group " + objADUser.SourceGroup + ") Adding user " + objADUser.Name + " to group " + imgroup("id"), False)
 
@@ -984,16 +984,16 @@ Public Class Service1
                             countGroupUsersNotAddedToDMSGroup += 1
                             'Add failed - external user cannot be mixed with internal
                             If imgroup("is_external") Then
-                                msg1DMS = "External"
+                                strGroupType = "External"
                             Else
-                                msg1DMS = "Internal"
+                                strGroupType = "Internal"
                             End If
-                            If atm("is_external") Then
-                                msg1AD = "External"
+                            If imuser("is_external") Then
+                                strUserType = "External"
                             Else
-                                msg1AD = "Internal"
+                                strUserType = "Internal"
                             End If
-                            WriteLog(True, "(" + db + ":" + imgroup("id") + " from AD Group " + objADUser.SourceGroup + ") Unable to add user " + objADUser.Name + " (" + msg1AD + ") to group " + imgroup("id") + " (" + msg1DMS + ")", False)
+                            WriteLog(True, "(" + db + ":" + imgroup("id") + " from AD Group " + objADUser.SourceGroup + ") Unable to add user " + objADUser.Name + " (" + strUserType + ") to group " + imgroup("id") + " (" + strGroupType + ")", False)
                         End If
                     Else
                         'user does not exist
@@ -1064,7 +1064,7 @@ Public Class Service1
         Dim strEndpoint As String
         Dim result As Object
         Dim imobject As Object
-        Dim atm As Object = Nothing
+        Dim imuser As Object = Nothing
 
         Try
             'not necessarily a whole word
@@ -1076,7 +1076,7 @@ Public Class Service1
                     ' members
                     For Each imobject In result
                         If imobject("id").ToString.ToUpper = userid.ToUpper Then
-                            atm = imobject
+                            imuser = imobject
                             Exit For
                         End If
                     Next
@@ -1089,7 +1089,7 @@ Public Class Service1
             output = output.Replace(vbCrLf, "")
             WriteLog(True, "ERROR: in UserExists: Line number " & output & " : " & ex.Message, False)
         End Try
-        Return atm
+        Return imuser
     End Function
 
 
@@ -1227,14 +1227,14 @@ Public Class Service1
                     Next
                     If bolFound = False Then
                         ' User does not exist in collection
-                        Dim user1 As New ADUser()
+                        Dim newUser As New ADUser()
                         'get disabled users
                         Try
                             Dim UserAccountControl As Integer = CType(DirMember.Properties("UserAccountControl").Value, Integer)
                             If Convert.ToBoolean(UserAccountControl And UF_ACCOUNTDISABLE) Then
-                                user1.Login = "N"
+                                newUser.Login = "N"
                             Else
-                                user1.Login = "Y"
+                                newUser.Login = "Y"
                             End If
                         Catch ex As Exception
 
@@ -1242,82 +1242,82 @@ Public Class Service1
 
                         Try
                             If strName <> "" And DirMember.Properties(strName) IsNot Nothing Then
-                                user1.Name = CStr(DirMember.Properties(strName).Value)
+                                newUser.Name = CStr(DirMember.Properties(strName).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strFullname <> "" And DirMember.Properties(strFullname) IsNot Nothing Then
-                                user1.Fullname = CStr(DirMember.Properties(strFullname).Value)
+                                newUser.Fullname = CStr(DirMember.Properties(strFullname).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strCustom1 <> "" And DirMember.Properties(strCustom1) IsNot Nothing Then
-                                user1.Custom1 = CStr(DirMember.Properties(strCustom1).Value)
+                                newUser.Custom1 = CStr(DirMember.Properties(strCustom1).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strCustom2 <> "" And DirMember.Properties(strCustom2) IsNot Nothing Then
-                                user1.Custom2 = CStr(DirMember.Properties(strCustom2).Value)
+                                newUser.Custom2 = CStr(DirMember.Properties(strCustom2).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strCustom3 <> "" And DirMember.Properties(strCustom3) IsNot Nothing Then
-                                user1.Custom3 = CStr(DirMember.Properties(strCustom3).Value)
+                                newUser.Custom3 = CStr(DirMember.Properties(strCustom3).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strEmail <> "" And DirMember.Properties(strEmail) IsNot Nothing Then
-                                user1.Email = CStr(DirMember.Properties(strEmail).Value)
+                                newUser.Email = CStr(DirMember.Properties(strEmail).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strExtension <> "" And DirMember.Properties(strExtension) IsNot Nothing Then
-                                user1.Extension = CStr(DirMember.Properties(strExtension).Value)
+                                newUser.Extension = CStr(DirMember.Properties(strExtension).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strFax <> "" And DirMember.Properties(strFax) IsNot Nothing Then
-                                user1.Fax = CStr(DirMember.Properties(strFax).Value)
+                                newUser.Fax = CStr(DirMember.Properties(strFax).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strLocation <> "" And DirMember.Properties(strLocation) IsNot Nothing Then
-                                user1.Location = CStr(DirMember.Properties(strLocation).Value)
+                                newUser.Location = CStr(DirMember.Properties(strLocation).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         Try
                             If strPhone <> "" And DirMember.Properties(strPhone) IsNot Nothing Then
-                                user1.Phone = CStr(DirMember.Properties(strPhone).Value)
+                                newUser.Phone = CStr(DirMember.Properties(strPhone).Value)
                             End If
                         Catch ex As Exception
 
                         End Try
                         ' get the OU
                         Try
-                            user1.Container = Replace(CStr(DirMember.Properties("distinguishedName").Value), "CN=" + DirMember.Properties("displayName").Value + ",", "", , , vbTextCompare)
+                            newUser.Container = Replace(CStr(DirMember.Properties("distinguishedName").Value), "CN=" + DirMember.Properties("displayName").Value + ",", "", , , vbTextCompare)
                         Catch ex As Exception
 
                         End Try
-                        user1.SourceGroup = objGroupEntry.Path
-                        users.Add(user1)
+                        newUser.SourceGroup = objGroupEntry.Path
+                        users.Add(newUser)
                     End If
                 End If
             Next
@@ -1339,11 +1339,11 @@ Public Class Service1
         Dim imobject As Object
         Dim preventnos As String = "N"
         Dim arrdbstring As String()
-        Dim string1 As String
+        Dim strDatabase As String
         Dim i As Integer = 0
 
         arrdbstring = dbstring.Split(",")
-        For Each string1 In arrdbstring
+        For Each strDatabase In arrdbstring
             countUsersAdded = 0
             countUsersNotAdded = 0
             countUsersUpdated = 0
@@ -1361,10 +1361,10 @@ Public Class Service1
                         ' user.name cannot contain spaces - Id is set to name
                         If user.Name.Contains(" ") Then
                             'output error to log
-                            WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Unable to process user " & user.Name & ", user ID must not contain spaces", False)
+                            WriteLog(True, "(" & strDatabase & " from AD Group " & user.SourceGroup & ") Unable to process user " & user.Name & ", user ID must not contain spaces", False)
                             countUsersNotAdded += 1
                         Else
-                            strEndpoint = "/libraries/" & string1 & "/users?alias=" & user.Name
+                            strEndpoint = "/libraries/" & strDatabase & "/users?alias=" & user.Name
                             imobjects = RestCall(strEndpoint, "GET")
                             'or check for members in list of users
                             If imobjects IsNot Nothing Then
@@ -1382,7 +1382,7 @@ Public Class Service1
                                                 If user.Fullname <> "" Then
                                                     userObj.Add("full_name", user.Fullname)
                                                 End If
-                                                userObj.Add("database", string1)
+                                                userObj.Add("database", strDatabase)
                                                 userObj.Add("id", user.Name)
 
                                                 If user.Location <> "" Then
@@ -1416,13 +1416,13 @@ Public Class Service1
                                                 If user.Login.ToUpper = "Y" Then
                                                     'do not bling iM account - with AD account
                                                     userObj.Add("allow_logon", True)
-                                                    WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Updating User - Logon enabled: " + user.Name, False)
+                                                    WriteLog(True, "(" & strDatabase & " from AD Group " & user.SourceGroup & ") Updating User - Logon enabled: " + user.Name, False)
                                                     If user.Email <> "" Then
                                                         userObj.Add("email", user.Email)
                                                     End If
                                                 Else
                                                     userObj.Add("allow_logon", False)
-                                                    WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Updating User - Logon disabled: " + user.Name, False)
+                                                    WriteLog(True, "(" & strDatabase & " from AD Group " & user.SourceGroup & ") Updating User - Logon disabled: " + user.Name, False)
                                                     ' so disabled users can not send emails
                                                     If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ClearEmailAddressForDisabledUsers", "N").ToString.ToUpper = "Y" Then
                                                         userObj.Add("email", "")
@@ -1446,7 +1446,7 @@ Public Class Service1
                                                 If preventnos.ToUpper = "N" Then
                                                     userObj.Add("user_nos", 6)
                                                 End If
-                                                strEndpoint = "/libraries/" & string1 & "/users/" & user.Name
+                                                strEndpoint = "/libraries/" & strDatabase & "/users/" & user.Name
                                                 imobject = RestCall(strEndpoint, "PATCH", JsonConvert.SerializeObject(userObj))
                                                 'exists here
                                                 countUsersUpdated += 1
@@ -1457,7 +1457,7 @@ Public Class Service1
                                         Dim userObj As New Dictionary(Of String, Object)()
                                         userObj.Add("id", user.Name)
                                         userObj.Add("user_id_ex", user.Name)
-                                        userObj.Add("database", string1)
+                                        userObj.Add("database", strDatabase)
                                         userObj.Add("user_password", strPassword)
                                         userObj.Add("force_password_change", False)
                                         userObj.Add("preferred_library", strDefaultDB)
@@ -1503,13 +1503,13 @@ Public Class Service1
                                         If user.Login.ToUpper = "Y" Then
                                             'do not bling iM account - with AD account
                                             userObj.Add("allow_logon", True)
-                                            WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Adding User - Logon enabled: " + user.Name, False)
+                                            WriteLog(True, "(" & strDatabase & " from AD Group " & user.SourceGroup & ") Adding User - Logon enabled: " + user.Name, False)
                                             If user.Email <> "" Then
                                                 userObj.Add("email", user.Email)
                                             End If
                                         Else
                                             userObj.Add("allow_logon", False)
-                                            WriteLog(True, "(" & string1 & " from AD Group " & user.SourceGroup & ") Adding User - Logon disabled: " + user.Name, False)
+                                            WriteLog(True, "(" & strDatabase & " from AD Group " & user.SourceGroup & ") Adding User - Logon disabled: " + user.Name, False)
                                             ' so disabled users can not send emails
                                             If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ClearEmailAddressForDisabledUsers", "N").ToString.ToUpper = "Y" Then
                                                 userObj.Add("email", "")
@@ -1530,7 +1530,7 @@ Public Class Service1
                                             userObj.Add("is_external", False)
                                         End If
 
-                                        strEndpoint = "/libraries/" & string1 & "/users"
+                                        strEndpoint = "/libraries/" & strDatabase & "/users"
                                         imobject = RestCall(strEndpoint, "POST", JsonConvert.SerializeObject(userObj))
                                         countUsersAdded += 1
 
@@ -1548,14 +1548,14 @@ Public Class Service1
 
                 End Try
             Next
-            WriteLog(True, "(" & string1 & ") User Count:Users found in AD Group " & countUsersInADGroup.ToString, False)
+            WriteLog(True, "(" & strDatabase & ") User Count:Users found in AD Group " & countUsersInADGroup.ToString, False)
             ' log here
-            WriteLog(True, "(" & string1 & ") User Count:Users added " & countUsersAdded.ToString, False)
-            WriteLog(True, "(" & string1 & ") User Count:Users updated " & countUsersUpdated.ToString, False)
-            WriteLog(True, "(" & string1 & ") User Count:Users failed to add " & countUsersNotAdded.ToString, False)
+            WriteLog(True, "(" & strDatabase & ") User Count:Users added " & countUsersAdded.ToString, False)
+            WriteLog(True, "(" & strDatabase & ") User Count:Users updated " & countUsersUpdated.ToString, False)
+            WriteLog(True, "(" & strDatabase & ") User Count:Users failed to add " & countUsersNotAdded.ToString, False)
 
             If Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "CheckForDisabledADUsers", "Y") = "Y" Then
-                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", ""), string1, strID)
+                CheckForDisabledADUsers("LDAP://" + Registry.GetValue(REGLOC & "\" & APPREG & "\" & strID, "ADServer", ""), strDatabase, strID)
             End If
 
         Next
@@ -1596,16 +1596,16 @@ Public Class Service1
     End Function
 
     Public Sub WriteLog(ByRef verbose As Boolean, ByRef strVal As String, ByRef bolHeartBeat As Boolean)
-        Dim strNow As Date
+        Dim dtNow As Date
         If f Is Nothing Then
             Exit Sub
         End If
-        strNow = Now
+        dtNow = Now
         If bolHeartBeat = True Then
-            f.WriteLine(CType(strNow, String) & ".")
+            f.WriteLine(CType(dtNow, String) & ".")
         Else
             If verbose Then
-                f.WriteLine(CType(strNow, String) & "  " & strVal)
+                f.WriteLine(CType(dtNow, String) & "  " & strVal)
             End If
         End If
     End Sub
