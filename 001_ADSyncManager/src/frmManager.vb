@@ -484,7 +484,6 @@ Public Class frmManager
                     End If
                 Next
                 Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TorneFen\ADSyncService\" & jobName, "Database", strDatabase)
-                Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TorneFen\ADSyncService\" & jobName, "Database", strDatabase)
 
                 Registry.SetValue("HKEY_LOCAL_MACHINE\Software\TorneFen\ADSyncService\" & jobName, "Users", txtUsers.Text)
                 If chkExternalUsers.Checked Then
@@ -620,8 +619,6 @@ Public Class frmManager
     End Sub
 
     Private Sub BtnTest_Click(sender As Object, e As EventArgs) Handles BtnTest.Click
-        Dim userID As Boolean = False
-        Dim server As String = ""
         Dim endpoint As String
         Dim result As Object
         x_auth_token = ""
@@ -706,7 +703,6 @@ Public Class frmManager
     End Sub
 
     Private Sub btnLookupUsers_Click(sender As Object, e As EventArgs) Handles btnLookupUsers.Click
-        Dim lookupForm As New frmLookup
         If txtDomain.Text <> "" And txtPort.Text <> "" Then
             frmLookup.ADServer = txtDomain.Text
             frmLookup.Port = txtPort.Text
@@ -721,7 +717,6 @@ Public Class frmManager
     End Sub
 
     Private Sub btnLookupGroups_Click(sender As Object, e As EventArgs) Handles btnLookupGroups.Click
-        Dim lookupForm As New frmLookup
         If txtDomain.Text <> "" And txtPort.Text <> "" Then
             frmLookup.ADServer = txtDomain.Text
             frmLookup.Port = txtPort.Text

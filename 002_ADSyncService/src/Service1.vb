@@ -390,7 +390,6 @@ Public Class Service1
         Dim strApiEndpoint As String
         Dim result As Object
         Dim strEncodedPassword As String
-        Dim bolJobFinished As Boolean
 
         If Not bolProcessing Then
             bolProcessing = True
@@ -400,8 +399,6 @@ Public Class Service1
                 strUser = Registry.GetValue(REGLOC & "\" & APPREG, "LoginUser", "")
                 strEncodedPassword = Registry.GetValue(REGLOC & "\" & APPREG, "Password", "")
                 strPassword = base64Decode(strEncodedPassword)
-
-                bolJobFinished = False
 
                 x_auth_token = LoginOAuth(strServer, strUser, strPassword)
                 If x_auth_token <> "" Then
@@ -460,7 +457,6 @@ Public Class Service1
         Dim jsonlist As Object
         Dim jsonuser As Object
         Dim UserAccountControl As Integer
-        Dim result As Object
         Try
             ' --------------------------------------------------------------------
             ' Get the list of users from this library with allow logon set to true
@@ -506,7 +502,7 @@ Public Class Service1
                                         userObj.Add("email", "")
                                     End If
                                     endpoint = "/libraries/" + jsonuser("database") + "/users/" + jsonuser("id")
-                                    result = RestCall(endpoint, "PATCH", JsonConvert.SerializeObject(userObj))
+                                    RestCall(endpoint, "PATCH", JsonConvert.SerializeObject(userObj))
                                     WriteLog(True, "(" + jsonuser("database") + ") User " + jsonuser("id") + " disabled", False)
                                 Else
                                     ' enabled account - do nowt
@@ -1128,9 +1124,7 @@ Public Class Service1
     Public Sub SyncUsers(ByRef strADServer As String, ByRef strPort As String, ByRef strUsers As String, ByRef dbstring As String, _
                          ByRef strDefaultDB As String, ByRef strPassword As String, ByRef strDocServer As String, _
                          ByRef strExternalUser As String, ByRef strID As String)
-        Dim groupcount As Long
         Dim objADUsers As ADUserCollection
-        Dim ldappath As String
         Dim objADGroupEntry As DirectoryEntry
 
         Try
@@ -1147,12 +1141,10 @@ Public Class Service1
                     colGroups = New Collection()
 
                     'check in member in a set of defined groups
-                    ldappath = objADGroupEntry.Path
                     objADUsers = MembersOfADSGroup(objADGroupEntry, strID)
                     If Not (objADUsers Is Nothing) Then
                         countUsersInADGroup = objADUsers.Count
                         WriteLog(True, "Synchronising users from " & objADGroupEntry.Name & " : " + countUsersInADGroup.ToString + " users", False)
-                        groupcount = objADUsers.Count
                         APISyncUsers(objADUsers, dbstring, strDefaultDB, strPassword, strDocServer, strExternalUser, strID)
                     End If
                     colGroups = Nothing
