@@ -865,8 +865,8 @@ Public Class Service1
         Dim strEndpoint As String
         Dim imobjects As Object
         Dim imobject As Object
-        Dim bolInADGroup As Boolean
-        Dim bolInMulGroup As Boolean
+        Dim bolRemoveMember As Boolean
+        Dim bolFoundInADGroup As Boolean
         Dim imuser As Object
         Dim strRemoveWrongMembers As String
         Dim strGroupType As String = ""
@@ -898,12 +898,12 @@ Public Class Service1
                 ' members
                 For Each imobject In imobjects
                     ' check to see if in ad group
-                    bolInADGroup = True
-                    bolInMulGroup = False
+                    bolRemoveMember = True
+                    bolFoundInADGroup = False
                     For Each objADUser In objADUsers
                         If UCase(objADUser.Name) = imobject("id").ToUpper Then
-                            bolInMulGroup = True
-                            bolInADGroup = False
+                            bolFoundInADGroup = True
+                            bolRemoveMember = False
 
                             ' imobject("is_external")=false then user is internal
                             If imgroup("is_external") Then
@@ -913,28 +913,28 @@ Public Class Service1
                                 ' if the user is external then leave the user as a member
                                 If imobject("is_external") Then
                                     ' keep member in group
-                                    bolInADGroup = False
+                                    bolRemoveMember = False
                                 Else
                                     If strRemoveWrongMembers = "Y" Then
-                                        bolInADGroup = True
+                                        bolRemoveMember = True
                                         WriteLog(True, "(" + db + ":" + imgroup("id") + " from AD Group " + objADUser.SourceGroup + ") Removing internal user " + imobject("id") + " found in external group " + imgroup("id"), False)
                                         countGroupUsersRemovedFromDMSGroupIntExt += 1
                                     Else
                                         countGroupUsersKeptInDMSGroupIntExt += 1
-                                        bolInADGroup = False
+                                        bolRemoveMember = False
                                     End If
                                 End If
                             Else
                                 If Not imobject("is_external") Then
                                     'both user and group are internal - do nothing
-                                    bolInADGroup = False
+                                    bolRemoveMember = False
                                 Else
                                     If strRemoveWrongMembers = "Y" Then
-                                        bolInADGroup = True
+                                        bolRemoveMember = True
                                         WriteLog(True, "(" + db + ":" + imgroup("id") + " from AD Group " + objADUser.SourceGroup + ") Removing external user " + imobject("id") + " found in internal group " + imgroup("id"), False)
                                         countGroupUsersRemovedFromDMSGroupIntExt += 1
                                     Else
-                                        bolInADGroup = False
+                                        bolRemoveMember = False
                                         countGroupUsersKeptInDMSGroupIntExt += 1
                                     End If
                                 End If
@@ -942,9 +942,9 @@ Public Class Service1
                             Exit For
                         End If
                     Next
-                    If bolInADGroup = True Then
+                    If bolRemoveMember = True Then
                         ' remove member
-                        If bolInMulGroup = False Then
+                        If bolFoundInADGroup = False Then
                             countGroupUsersRemovedFromDMSGroupNormal += 1
                             WriteLog(True, "(" + db + ":" + imgroup("id") + ") No longer in AD group, removing user " + imobject("id") + " from group " + imgroup("id"), False)
                         End If
