@@ -1,6 +1,6 @@
 Imports ADSyncManager
 
-' The AD group lookup (M8) through frmLookup and the manager's Users... and Groups... buttons,
+' The AD group lookup through frmLookup and the manager's Users... and Groups... buttons,
 ' on a small directory for the Active Directory stand-in.
 Public Class LookupTests
     Inherits RegistryTest

@@ -1,7 +1,7 @@
 Imports ADSyncManager
 Imports Microsoft.Win32
 
-' The manager's jobs (M1 to M9 of JOBS.md) through frmManager as a user drives it.
+' The manager's jobs through frmManager as a user drives it.
 Public Class ManagerTests
     Inherits RegistryTest
 

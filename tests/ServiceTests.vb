@@ -1,7 +1,7 @@
 Imports System.IO
 Imports ADSyncService
 
-' The service's jobs (S1 to S6 of JOBS.md) through Service1's own start, timer pass and stop,
+' The service's jobs through Service1's own start, timer pass and stop,
 ' against the DMS stand-in and a directory for the Active Directory stand-in.
 Public Class ServiceTests
     Inherits RegistryTest
